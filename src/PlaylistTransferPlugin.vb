@@ -275,64 +275,67 @@ Partial Public Class PlaylistTransfer
                         Dim playlistSongs As DataTable = GetPlaylistSongs(playlistIndex)
                         LogFile.WriteDebugLog("got playlist songs")
 
-                        For Each prow As DataRow In playlistSongs.Rows
-                            LogFile.WriteDebugLog("Inside For for next playlist song")
-                            Dim TrackName As String = prow.Item("title").ToString
-                            LogFile.WriteDebugLog("track name = " & TrackName)
-                            Dim AlbumName As String = prow.Item("album").ToString
-                            LogFile.WriteDebugLog("album name = " & AlbumName)
-                            Dim ArtistName As String = prow.Item("artist").ToString
-                            LogFile.WriteDebugLog("artist name = " & ArtistName)
+                        ' GetPlaylistSongs returns Nothing when the iPod can't be read; it has logged that.
+                        If playlistSongs IsNot Nothing Then
+                            For Each prow As DataRow In playlistSongs.Rows
+                                LogFile.WriteDebugLog("Inside For for next playlist song")
+                                Dim TrackName As String = prow.Item("title").ToString
+                                LogFile.WriteDebugLog("track name = " & TrackName)
+                                Dim AlbumName As String = prow.Item("album").ToString
+                                LogFile.WriteDebugLog("album name = " & AlbumName)
+                                Dim ArtistName As String = prow.Item("artist").ToString
+                                LogFile.WriteDebugLog("artist name = " & ArtistName)
 
-                            'send the message to everyone, a message that the progress bar on the main plugin window can update to
-                            OnMessageUpdate(playlistName & Environment.NewLine & TrackName)
+                                'send the message to everyone, a message that the progress bar on the main plugin window can update to
+                                OnMessageUpdate(playlistName & Environment.NewLine & TrackName)
 
-                            'we have to find the track in the playlist with the given name
-                            Dim foundTracks As IITTrackCollection = iTunesPlaylistFound.Search(TrackName, ITPlaylistSearchField.ITPlaylistSearchFieldSongNames)
-                            ' The playlist was emptied above, so tracks are looked up in the
-                            ' whole library. This overwrites the result of the line before.
-                            foundTracks = xLibIITPlaylist.Search(TrackName, ITPlaylistSearchField.ITPlaylistSearchFieldSongNames)
-                            LogFile.WriteDebugLog("just set foundtracks 2")
-                            If foundTracks IsNot Nothing Then
-                                LogFile.WriteDebugLog("foundtracks not nothing 2")
-                                Dim TrackFound As Boolean = False
-                                For Each itrack As IITTrack In foundTracks
-                                    ' A library track is used only if its title, album and
-                                    ' artist all equal the iPod values exactly, compared
-                                    ' case-sensitively. Songs without such a match are left
-                                    ' out without notice.
-                                    If itrack.Name = TrackName AndAlso itrack.Album = AlbumName AndAlso itrack.Artist = ArtistName Then
-                                        LogFile.WriteDebugLog("track matches so we will now add it to the playlist")
-                                        'We found the track in the playlist
-                                        Try
-                                            LogFile.WriteDebugLog("about to call foundiTunesPlaylist.addtrack with iTrack")
-                                            iTunesPlaylistFound.AddTrack(itrack)
-                                            LogFile.WriteDebugLog("after call to founditunesplaylist.addtrack with iTrack")
-                                            TrackFound = True
-                                        Catch ex As Exception
-                                            LogFile.WriteDebugLog("error trying to add itrack to playlist: " & ex.Message)
+                                'we have to find the track in the playlist with the given name
+                                Dim foundTracks As IITTrackCollection = iTunesPlaylistFound.Search(TrackName, ITPlaylistSearchField.ITPlaylistSearchFieldSongNames)
+                                ' The playlist was emptied above, so tracks are looked up in the
+                                ' whole library. This overwrites the result of the line before.
+                                foundTracks = xLibIITPlaylist.Search(TrackName, ITPlaylistSearchField.ITPlaylistSearchFieldSongNames)
+                                LogFile.WriteDebugLog("just set foundtracks 2")
+                                If foundTracks IsNot Nothing Then
+                                    LogFile.WriteDebugLog("foundtracks not nothing 2")
+                                    Dim TrackFound As Boolean = False
+                                    For Each itrack As IITTrack In foundTracks
+                                        ' A library track is used only if its title, album and
+                                        ' artist all equal the iPod values exactly, compared
+                                        ' case-sensitively. Songs without such a match are left
+                                        ' out without notice.
+                                        If itrack.Name = TrackName AndAlso itrack.Album = AlbumName AndAlso itrack.Artist = ArtistName Then
+                                            LogFile.WriteDebugLog("track matches so we will now add it to the playlist")
+                                            'We found the track in the playlist
                                             Try
-
-                                                LogFile.WriteDebugLog("about to dim o")
-                                                ' If the typed call fails, the same track is passed
-                                                ' again as a plain Object.
-                                                Dim o As Object = CType(itrack, Object)
-                                                LogFile.WriteDebugLog("about to call foundiTunesPlaylist.addtrack with o")
-                                                iTunesPlaylistFound.AddTrack(o)
-                                                LogFile.WriteDebugLog("after call to founditunesplaylist.addtrack with o")
+                                                LogFile.WriteDebugLog("about to call foundiTunesPlaylist.addtrack with iTrack")
+                                                iTunesPlaylistFound.AddTrack(itrack)
+                                                LogFile.WriteDebugLog("after call to founditunesplaylist.addtrack with iTrack")
                                                 TrackFound = True
-                                            Catch ex2 As Exception
-                                                LogFile.WriteDebugLog("error in about to dim o try: " & ex2.Message)
-                                            End Try
+                                            Catch ex As Exception
+                                                LogFile.WriteDebugLog("error trying to add itrack to playlist: " & ex.Message)
+                                                Try
 
-                                        End Try
-                                        ' Only the first matching library track is added, even
-                                        ' if the library holds duplicates.
-                                        If TrackFound Then Exit For
-                                    End If
-                                Next
-                            End If
-                        Next
+                                                    LogFile.WriteDebugLog("about to dim o")
+                                                    ' If the typed call fails, the same track is passed
+                                                    ' again as a plain Object.
+                                                    Dim o As Object = CType(itrack, Object)
+                                                    LogFile.WriteDebugLog("about to call foundiTunesPlaylist.addtrack with o")
+                                                    iTunesPlaylistFound.AddTrack(o)
+                                                    LogFile.WriteDebugLog("after call to founditunesplaylist.addtrack with o")
+                                                    TrackFound = True
+                                                Catch ex2 As Exception
+                                                    LogFile.WriteDebugLog("error in about to dim o try: " & ex2.Message)
+                                                End Try
+
+                                            End Try
+                                            ' Only the first matching library track is added, even
+                                            ' if the library holds duplicates.
+                                            If TrackFound Then Exit For
+                                        End If
+                                    Next
+                                End If
+                            Next
+                        End If
                     End If
                     LogFile.WriteDebugLog("after If checking if smart playlist")
                     If aNode.Nodes.Count > 0 Then
@@ -345,7 +348,9 @@ Partial Public Class PlaylistTransfer
             Next
             LogFile.WriteDebugLog("done with main loop in createitunesplaylistforchildrenof")
         Catch ex As Exception
-            LogFile.WriteLog("PlaylistPlugin.CreateiTunesPlaylistForChildrenOf", ex.Message, True, True)
+            ' Logged here without a box; ExportPlaylists shows the error, or the no-iTunes message.
+            LogFile.WriteLog("PlaylistPlugin.CreateiTunesPlaylistForChildrenOf", ex.Message, True, False)
+            Throw
         End Try
     End Sub
     Private Sub ExportPlaylists()

@@ -87,6 +87,11 @@ Public Class PlaylistTransferTests
             Dim firstRun As String = File.ReadAllText(libraryFile)
             CloseMessageBoxes(AddressOf host.CustomButton1.PerformClick, messages)
             Assert.Equal(firstRun, File.ReadAllText(libraryFile))
+            ' Without iTunes the transfer says so.
+            Environment.SetEnvironmentVariable("ITUNES_LIBRARY", Nothing)
+            messages.Clear()
+            CloseMessageBoxes(AddressOf host.CustomButton1.PerformClick, messages)
+            Assert.Equal({"start Transferring the playlists to iTunes. ", "box iTunes could not be started. Check that iTunes is installed.", "stop"}, messages)
         End Using
     End Sub
 

@@ -1,7 +1,7 @@
 ' Plain stand-in for iTunes' COM type library (iTunesLib): iTunes is a host program that this
 ' machine lacks, and there is no COM here. Only the types and members that the plug-in calls.
 ' One library a process, loaded from the XML file that the environment variable ITUNES_LIBRARY
-' names (an empty library when it is unset) and written back after each change:
+' names and written back after each change; when it is unset, iTunes counts as not installed:
 ' <library>
 '   <track id="1" name="Title" album="Album" artist="Artist" />
 '   <playlist id="2" name="Folder" folder="true" />
@@ -231,10 +231,12 @@ Friend Module Library
     Private fileName As String
 
     ''' <summary>
-    ''' Loads the library when ITUNES_LIBRARY names another file than the one loaded.
+    ''' Loads the library when ITUNES_LIBRARY names another file than the one loaded; fails as
+    ''' COM does for an unregistered class when it names none.
     ''' </summary>
     Friend Sub Open()
         Dim name As String = Environment.GetEnvironmentVariable("ITUNES_LIBRARY")
+        If String.IsNullOrEmpty(name) Then Throw New Runtime.InteropServices.COMException("COM object iTunes.Application is either not valid or not registered.")
         If Document Is Nothing OrElse name <> fileName Then
             fileName = name
             Document = If(IO.File.Exists(name), XDocument.Load(name), New XDocument(<library/>))
