@@ -188,7 +188,6 @@ Partial Public Class PlaylistTransfer
             For Each aNode As TreeNode In ParentTreeNode.Nodes
                 LogFile.WriteDebugLog("start of For loop")
                 Dim nRow As DataRow = DirectCast(aNode.Tag, DataRow)
-                Dim PlaylistType As Integer = Convert.ToInt32(nRow("type"))
                 LogFile.WriteDebugLog("just before If thisnode.checked")
                 ' An unchecked node is skipped together with its whole subtree.
                 If aNode.Checked Then
@@ -207,7 +206,6 @@ Partial Public Class PlaylistTransfer
                         ' parent.
                         If itunesPlaylist.Name = nRow("name") AndAlso (itunesPlaylist.Kind = ITPlaylistKind.ITPlaylistKindUser) Then
                             LogFile.WriteDebugLog("after if testing playlist name and kind")
-                            Dim parent As IITUserPlaylist = itunesPlaylist.parent
                             LogFile.WriteDebugLog("before if testing if playlist is nothing")
                             ' Both have to be at the root, or both have to have parents with
                             ' the same PlaylistId.
@@ -216,9 +214,9 @@ Partial Public Class PlaylistTransfer
                                 matchingPlaylistFound = True
                                 LogFile.WriteDebugLog("playlist found")
                                 iTunesPlaylistFound = CType(itunesPlaylist, IITUserPlaylist)
-                            ElseIf ParentiTunesPlaylist IsNot Nothing AndAlso itunesPlaylist.parent IsNot Nothing Then
+                            ElseIf ParentiTunesPlaylist IsNot Nothing AndAlso itunesPlaylist.Parent IsNot Nothing Then
                                 LogFile.WriteDebugLog("playlist not found")
-                                If itunesPlaylist.Parent.PlaylistId = ParentiTunesPlaylist.playlistID Then
+                                If itunesPlaylist.Parent.playlistID = ParentiTunesPlaylist.playlistID Then
                                     matchingPlaylistFound = True
                                     LogFile.WriteDebugLog("parent found")
                                     iTunesPlaylistFound = CType(itunesPlaylist, IITUserPlaylist)
@@ -318,7 +316,7 @@ Partial Public Class PlaylistTransfer
                                                     LogFile.WriteDebugLog("about to dim o")
                                                     ' If the typed call fails, the same track is passed
                                                     ' again as a plain Object.
-                                                    Dim o As Object = CType(itrack, Object)
+                                                    Dim o As Object = itrack
                                                     LogFile.WriteDebugLog("about to call foundiTunesPlaylist.addtrack with o")
                                                     iTunesPlaylistFound.AddTrack(o)
                                                     LogFile.WriteDebugLog("after call to founditunesplaylist.addtrack with o")
@@ -342,7 +340,7 @@ Partial Public Class PlaylistTransfer
                         LogFile.WriteDebugLog("recusively call for children")
                         ' The found or newly created playlist becomes the parent for the
                         ' children, so the iPod folder nesting is rebuilt in iTunes.
-                        Me.CreateiTunesPlaylistsForChildrenOf(aNode, CType(iTunesPlaylistFound, IITUserPlaylist))
+                        Me.CreateiTunesPlaylistsForChildrenOf(aNode, iTunesPlaylistFound)
                     End If
                 End If
             Next

@@ -155,7 +155,7 @@ Public Class IITUserPlaylist
         MyBase.New(element)
     End Sub
 
-    Public ReadOnly Property PlaylistID As Integer
+    Public ReadOnly Property playlistID As Integer
         Get
             Return CInt(element.@id)
         End Get
@@ -250,7 +250,7 @@ Friend Module Library
     Friend Function Create(ByVal name As String, ByVal parent As IITUserPlaylist, ByVal folder As Boolean) As IITUserPlaylist
         Dim id As Integer = Document.Root.Elements.Select(Function(e) CInt(e.@id)).DefaultIfEmpty().Max() + 1
         Dim element As XElement = <playlist id=<%= id %> name=<%= name %> folder=<%= folder.ToString.ToLower %>/>
-        If parent IsNot Nothing Then element.SetAttributeValue("parent", parent.PlaylistID)
+        If parent IsNot Nothing Then element.SetAttributeValue("parent", parent.playlistID)
         Document.Root.Add(element)
         Save()
         Return New IITUserPlaylist(element)
