@@ -1,5 +1,5 @@
 ''' <summary>
-''' One test a job, through the example host and the real plug-in.
+''' One test for each thing the plug-in does, through the example host and the real plug-in.
 ''' </summary>
 Public Class PlaylistTransferTests
     Private Shared Function Checks(ByVal host As HostForm) As String
